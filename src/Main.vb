@@ -109,7 +109,7 @@ Public Class Main
 
     Private Sub Main_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' If form is closing
-        lblLoading.Text = "Closing game, please wait..."
+        lblLoading.Text = strClosing
         ' Lets the closing text paint before Kill.
         Application.DoEvents()
 
