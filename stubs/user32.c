@@ -20,7 +20,6 @@ int32_t SetParent(intptr_t child, intptr_t parent)
         if (windows == MAX_WINDOWS)
             return 0;
         children[windows++] = child;
-        parents[i] = 0;
     }
     old = parents[i];
     parents[i] = parent;

@@ -44,7 +44,7 @@ Public Class GameTests
         File.Copy(Path.Combine(built, "libuser32.so"), Path.Combine(folder, "libuser32.so"))
         File.Copy(Path.Combine(built, "game.exe"), Path.Combine(folder, gameFolder, "game.exe"))
         File.WriteAllText(Path.Combine(folder, "Files", "windowed.txt"), "WINDOWTITLE=" & Path.GetFileName(folder) & vbCrLf & settings)
-        Shell("chmod +x '" & Path.Combine(folder, gameFolder, "game.exe") & "' && ln -s '" & Path.GetFileName(folder) & "' '" & folder & "\'")
+        Shell("ln -s '" & Path.GetFileName(folder) & "' '" & folder & "\'")
         Dim info As New ProcessStartInfo("mono", "'" & Path.Combine(folder, "FPSCWindowedMode.exe") & "'")
         info.UseShellExecute = False
         info.EnvironmentVariables("MONO_IOMAP") = "all"
