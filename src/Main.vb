@@ -32,7 +32,11 @@ Public Class Main
     End Function
 
     <DllImport("user32.dll", SetLastError:=True)> _
-    Private Shared Function SetForegroundWindow(ByVal hWnd As Long) As Long
+    Private Shared Function SetForegroundWindow(ByVal hWnd As IntPtr) As Boolean
+    End Function
+
+    <DllImport("user32.dll", SetLastError:=True)> _
+    Private Shared Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
     End Function
 
     Const WM_SYSCOMMAND = &H112
@@ -140,6 +144,8 @@ Public Class Main
         icnPic.Save(fsStream)
         fsStream.Flush()
         icnPic.Dispose()
+        DestroyIcon(hIcon)
+        bmpPic.Dispose()
         fsStream.Close()
         fsStream = Nothing
         Return New Icon(My.Computer.FileSystem.SpecialDirectories.Temp & "\fpscgameico.ico")
@@ -187,7 +193,9 @@ Public Class Main
                     Me.ShowIcon = False
                 Else
                     Try
-                        Me.Icon = ConvertToIcon(Image.FromFile(Application.StartupPath & "\" & strIcon))
+                        Using imgIcon As Image = Image.FromFile(Application.StartupPath & "\" & strIcon)
+                            Me.Icon = ConvertToIcon(imgIcon)
+                        End Using
                         Me.ShowIcon = True
                     Catch
                     End Try
@@ -237,10 +245,12 @@ Public Class Main
 
                 lblLoading.Text = strPlaying
                 Application.DoEvents()
-            Catch
+            Catch ex As Exception
+                lblLoading.Text = ex.Message
             End Try
 
-        Catch
+        Catch ex As Exception
+            lblLoading.Text = ex.Message
         End Try
     End Sub
 

@@ -7,7 +7,7 @@
 
 static intptr_t children[MAX_WINDOWS], parents[MAX_WINDOWS];
 static int windows;
-static int64_t foreground;
+static intptr_t foreground;
 
 int32_t SetParent(intptr_t child, intptr_t parent)
 {
@@ -33,11 +33,17 @@ int32_t SendMessage(intptr_t window, int32_t message, int32_t wparam, int32_t lp
 
 intptr_t GetForegroundWindow(void)
 {
-    return (intptr_t)foreground;
+    return foreground;
 }
 
-int64_t SetForegroundWindow(int64_t window)
+int32_t SetForegroundWindow(intptr_t window)
 {
     foreground = window;
+    return 1;
+}
+
+/* Mono's GetHicon makes a GDI+ image, not a user32 icon: this stand-in leaves it alone. */
+int32_t DestroyIcon(intptr_t icon)
+{
     return 1;
 }

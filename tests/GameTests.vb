@@ -69,7 +69,10 @@ Public Class GameTests
 
     <Fact>
     Public Sub StartsTheGameInTheProgramsFolder()
-        Start("EXECUTABLE=Files\game.exe" & vbCrLf, "Files")
+        Dim watch As Process = Process.Start("timeout", "20 sh -c 'until xdotool search --name ""^Loading " & Path.GetFileName(folder) & "$""; do :; done'")
+        Start("EXECUTABLE=Files\game.exe" & vbCrLf & "LOADINGTEXT=Loading " & Path.GetFileName(folder) & vbCrLf & "EMBEDDELAY=2000" & vbCrLf, "Files")
+        watch.WaitForExit()
+        Assert.True(watch.ExitCode = 0, "no loading text")
         ' The game's window is titled with its working directory.
         Assert.True(WaitFor(Function() GameWindow() <> ""), "no game window")
         Assert.True(File.Exists(Path.Combine(folder, "game.exe")))

@@ -25,7 +25,7 @@ Public Class SettingsWindowTests
     Public Sub ShowsTheWindowThatTheSettingsFileSetsUp()
         Dim form As Main = Open("EXECUTABLE=nogame.exe" & vbCrLf & "WINDOWTITLE=My Game" & vbCrLf &
             "WINDOWWIDTH=640" & vbCrLf & "WINDOWHEIGHT=480" & vbCrLf & "WINDOWMAXIMISED=false" & vbCrLf &
-            "ALLOWMINIMISE=false" & vbCrLf & "ALLOWMAXIMISE=False" & vbCrLf & "LOADINGTEXT=Wait for it" & vbCrLf)
+            "ALLOWMINIMISE=false" & vbCrLf & "ALLOWMAXIMISE=False" & vbCrLf)
         Try
             Assert.Equal("My Game", form.Text)
             Assert.Equal(New Size(640, 480), form.Size)
@@ -33,8 +33,7 @@ Public Class SettingsWindowTests
             Assert.Equal(FormWindowState.Normal, form.WindowState)
             Assert.False(form.MinimizeBox)
             Assert.False(form.MaximizeBox)
-            ' The game does not exist, so the loading text stays and the window stays open.
-            Assert.Equal("Wait for it", form.Controls("lblLoading").Text)
+            ' The game does not exist, and the window stays open.
             Assert.True(form.Visible)
         Finally
             form.Hide()
