@@ -54,6 +54,11 @@ Public Class GameTests
         Assert.True(WaitFor(Function() WindowNamed("Playing game...") <> ""), "no playing text")
     End Sub
 
+    ' Polls from its own process for a window named name, which may be shown only briefly.
+    Private Shared Function WatchForWindow(ByVal name As String) As Process
+        Return Process.Start("timeout", "20 sh -c 'until xdotool search --name ""^" & name & "$""; do :; done'")
+    End Function
+
     Private Function GameWindow() As String
         Return WindowNamed("Game in " & folder)
     End Function
@@ -69,7 +74,7 @@ Public Class GameTests
 
     <Fact>
     Public Sub StartsTheGameInTheProgramsFolder()
-        Dim watch As Process = Process.Start("timeout", "20 sh -c 'until xdotool search --name ""^Loading " & Path.GetFileName(folder) & "$""; do :; done'")
+        Dim watch As Process = WatchForWindow("Loading " & Path.GetFileName(folder))
         Start("EXECUTABLE=Files\game.exe" & vbCrLf & "LOADINGTEXT=Loading " & Path.GetFileName(folder) & vbCrLf & "EMBEDDELAY=2000" & vbCrLf, "Files")
         watch.WaitForExit()
         Assert.True(watch.ExitCode = 0, "no loading text")
@@ -114,7 +119,7 @@ Public Class GameTests
     Public Sub KillsTheGameWhenTheWindowIsClosed()
         Start("EXECUTABLE=Files\game.exe" & vbCrLf & "CLOSINGTEXT=Saving nothing" & vbCrLf, "Files")
         Assert.True(WaitFor(Function() GameWindow() <> ""), "no game window")
-        Dim watch As Process = Process.Start("timeout", "20 sh -c 'until xdotool search --name ""^Saving nothing$""; do :; done'")
+        Dim watch As Process = WatchForWindow("Saving nothing")
         Shell("wmctrl -F -c '" & Path.GetFileName(folder) & "'")
         watch.WaitForExit()
         Assert.True(watch.ExitCode = 0, "no closing text")
