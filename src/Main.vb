@@ -83,8 +83,7 @@ Public Class Main
         Do
             strTemp = mFileRead.ReadLine()
             Try
-                chrSplit = New Char(0) {}
-                chrSplit(0) = "="
+                chrSplit = New Char() {"="c}
                 ' A line without "=" makes strArray(1) throw. A bad number does the same in CInt
                 ' or the EmbedDelay conversion. Either way the line is skipped and the default
                 ' stays.
