@@ -262,7 +262,7 @@ Public Class Main
             If progProcess.StartTime > Date.MinValue And progProcess.HasExited = False Then 'Not closed
                 Dim handle As IntPtr = GetForegroundWindow()
                 If handle = progProcess.MainWindowHandle Then
-                    If Me.WindowState = FormWindowState.Minimized = True Then
+                    If Me.WindowState = FormWindowState.Minimized Then
                         Me.WindowState = FormWindowState.Normal
                         Call SetFocus()
                     End If
