@@ -107,7 +107,7 @@ Public Class Main
             Catch
             End Try
         Loop Until mFileRead.Peek = -1 'Loop until end of file.
-        mFileRead.Close() 'Close the the filestream.
+        mFileRead.Close() 'Close the filestream.
     End Sub
 
     Private Sub Main_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
